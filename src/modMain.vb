@@ -63,10 +63,10 @@ Module modMain
                 Next i
 
                 logger.Log("Stopping " & cmdargs(0) & "...")
-                sc.Stop()
                 Try
+                    sc.Stop()
                     sc.WaitForStatus(ServiceControllerStatus.Stopped, span)
-                Catch ex As InvalidOperationException
+                Catch ex As Exception
                     logger.Log("Error stopping " & cmdargs(0) & ": " & ex.Message)
                 End Try
                 If sc.Status = ServiceControllerStatus.Stopped Then
@@ -89,7 +89,7 @@ Module modMain
                 Try
                     sc.Start()
                     sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromMilliseconds(30000))
-                Catch ex As InvalidOperationException
+                Catch ex As Exception
                     logger.Log("Error starting " & cmdargs(0) & ": " & ex.Message)
                 End Try
 
@@ -109,7 +109,7 @@ Module modMain
                 logger.Log(cmdargs(0) & " not found")
             End If
         Catch ex As Exception
-            logger.Log(ex.Message)
+            If logger IsNot Nothing Then logger.Log(ex.Message)
         End Try
 
         Return 0

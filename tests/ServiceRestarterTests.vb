@@ -82,6 +82,6 @@ Public Class ServiceRestarterTests
     Public Sub LogsErrorsAndExitsZero()
         Service("Idle", "Stopped")
         Assert.Equal({"Requesting restart of Nope", "Service Nope was not found."}, Run("Nope", logFolder))
-        Assert.Equal({"Requesting restart of Idle", "Stopping Idle...", "Idle is not running."}, Run("Idle", Path.Combine(services, "idle")))
+        Assert.Equal({"Requesting restart of Idle", "Stopping Idle...", "Error stopping Idle: Idle is not running.", "Idle stopped", "Starting Idle...", "Idle running"}, Run("Idle", Path.Combine(services, "idle")))
     End Sub
 End Class
