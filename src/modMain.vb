@@ -10,8 +10,7 @@ Module modMain
 
         Try
             Dim sc As ServiceController = Nothing
-            Dim s As String = Process.GetCurrentProcess().MainModule.ModuleName
-            Dim name As String = System.IO.Path.GetFileNameWithoutExtension(s)
+            Dim name As String = System.IO.Path.GetFileNameWithoutExtension(Process.GetCurrentProcess().MainModule.ModuleName)
 
             ' GetProcessesByName includes this process, so a count above one means another copy is
             ' already running and this one exits without restarting anything.
